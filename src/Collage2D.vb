@@ -45,4 +45,77 @@ Partial Public Class Collage2D
 
     End Sub
 
+    ''' <summary>
+    ''' Each call draws at most one tile into a random corner of RemainingArea, or advances the inner
+    ''' collage of the strip beside the last tile by one call.
+    ''' </summary>
+    Public Overrides Sub AddToCollage()
+
+        If CollageFinished Then Exit Sub
+
+        ' While the inner collage is busy, each call advances only the inner collage.
+        If InnerCollageBusy Then
+            InnerCollage.AddToCollage()
+            If InnerCollage.IsFinished Then InnerCollageBusy = False
+            Exit Sub
+        End If
+
+        ' The collage ends once the area left is too small for another tile.
+        If RemainingArea.Width < SmallGapSize Or RemainingArea.Height < SmallGapSize Then
+            CollageFinished = True
+            Exit Sub
+        End If
+
+        ' The first tile is the picture handed to StartNewCollage; later tiles pick a new one.
+        If InnerLoopBusy Then CurrImage = Form1.Theta.GetOneRandomImage()
+        If IsNothing(CurrImage) Then
+            CollageFinished = True
+            Exit Sub
+        End If
+        InnerLoopBusy = True
+
+        ' The tile's box takes the same random share, Min2DPercent to Max2DPercent, of both sides.
+        MaximumAxisCoef = (Min2DPercent + Selector.Next(Max2DPercent - Min2DPercent + 1)) / 100.0F
+        MaxFirstImageSize.Width = CInt(RemainingArea.Width * MaximumAxisCoef)
+        MaxFirstImageSize.Height = CInt(RemainingArea.Height * MaximumAxisCoef)
+        TempSize = SizeImage(MaxFirstImageSize, CurrImage.Size, CanGrow)
+        XCornerLeft = (Selector.Next(2) = 0)
+        YCornerTop = (Selector.Next(2) = 0)
+        TempPoint = RemainingArea.Location
+        If Not XCornerLeft Then TempPoint.X = RemainingArea.Right - TempSize.Width
+        If Not YCornerTop Then TempPoint.Y = RemainingArea.Bottom - TempSize.Height
+        DrawImage(EmptyWall, CurrImage, New Rectangle(TempPoint, TempSize))
+
+        ' The rest of RemainingArea is cut into the strip beside the tile, as long as the tile's
+        ' side, and a new RemainingArea. Long lays the strip along the longer side of the area,
+        ' Short along the shorter one; Random picks one of the two for each tile.
+        If Tile2DDirection = TileDirectionEnums.Random Then TileDirection = Selector.Next(2)
+        If (RemainingArea.Width >= RemainingArea.Height) = (TileDirection = TileDirectionEnums.Long) Then
+            ' The strip runs across the width in the tile's rows; the rest keeps the whole width.
+            RectangleToFill = New Rectangle(RemainingArea.X, TempPoint.Y, RemainingArea.Width - TempSize.Width, TempSize.Height)
+            If XCornerLeft Then RectangleToFill.X += TempSize.Width
+            RemainingArea.Height -= TempSize.Height
+            If YCornerTop Then RemainingArea.Y += TempSize.Height
+        Else
+            ' The strip runs down the height in the tile's columns; the rest keeps the whole height.
+            RectangleToFill = New Rectangle(TempPoint.X, RemainingArea.Y, TempSize.Width, RemainingArea.Height - TempSize.Height)
+            If YCornerTop Then RectangleToFill.Y += TempSize.Height
+            RemainingArea.Width -= TempSize.Width
+            If XCornerLeft Then RemainingArea.X += TempSize.Width
+        End If
+
+        ' A strip at least SmallGapSize across both ways becomes a 1D collage, advanced from the
+        ' next call on.
+        If RectangleToFill.Width >= SmallGapSize And RectangleToFill.Height >= SmallGapSize Then
+            CurrImage = Form1.Theta.GetOneRandomImage()
+            If IsNothing(CurrImage) Then
+                CollageFinished = True
+            Else
+                InnerCollage.StartNewCollage(EmptyWall, RectangleToFill, CurrImage)
+                InnerCollageBusy = True
+            End If
+        End If
+
+    End Sub
+
 End Class
