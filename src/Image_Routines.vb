@@ -707,6 +707,7 @@ NoMoreImgs:
                         ' IsFinished, so the monitors fill in step rather than one after another.
                         FinishAll = True
                         For Each NextCollage In Collages
+                            If IsNothing(NextCollage) Then Continue For
                             NextCollage.AddToCollage()
                             FinishAll = FinishAll And NextCollage.IsFinished
                         Next
