@@ -48,13 +48,15 @@ Public Class Collage1D
             CollageEmpty = DisplayArea.Size
             FirstLoop = True
             DirectionPositive = (Selector.Next(2) = 0)
-            ' Adds images until the space left along the strip is below SmallGapSize. There is
-            ' always at least one image.
+            ' Adds images until the space left along the strip is below SmallGapSize or no picture
+            ' is left. There is always at least one image.
             Do
                 If FirstLoop Then
                     FirstLoop = False
                 Else
                     ExtraImage = Form1.Theta.GetOneRandomImage()
+                    ' With no picture left to be had, the strip keeps the images it has.
+                    If IsNothing(ExtraImage) Then Exit Do
                 End If
                 CollageImages.Add(ExtraImage)
                 If FirstImageReSize.Height = DisplayArea.Height Then
