@@ -37,7 +37,7 @@ Public Class ImageLoader
                 End With
             End Using
         Catch ex As Exception
-            Type = ImageType.xNone
+            ' Not a picture that GDI+ can open: the type stays xNone.
         End Try
 
     End Sub
