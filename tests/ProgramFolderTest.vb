@@ -11,7 +11,7 @@ Public MustInherit Class ProgramFolderTest
     Protected ReadOnly ProgramFolder As String = Application.StartupPath
     Protected ReadOnly IniPath As String = Path.Combine(Application.StartupPath, "thetawallss.ini")
     Protected ReadOnly Dialogs As New List(Of String)
-    Protected WallTimer As Timer
+    Private WallTimer As Timer
     Private ReadOnly Watcher As New Timer With {.Interval = 100}
     Private ReadOnly Written As New List(Of String)
 
@@ -59,21 +59,14 @@ Public MustInherit Class ProgramFolderTest
     End Function
 
     ''' <summary>
-    ''' Shows the saver's window as the start does; its Load creates Theta and starts the timer.
+    ''' Shows the saver's window as the start does (its Load creates Theta and starts the timer) and
+    ''' pumps messages until the timer has drawn the first wall, then stops the timer and returns the
+    ''' wall.
     ''' </summary>
-    Protected Function ShowSaver() As velletec.Form1
+    Protected Function ShowWall() As Bitmap
         Dim Saver = Global.velletec.My.MyProject.Forms.Form1
         Saver.Show()
         WallTimer = CType(GetType(velletec.Form1).GetField("_RefreshTimer", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Saver), Timer)
-        Return Saver
-    End Function
-
-    ''' <summary>
-    ''' Shows the saver and pumps messages until its timer has drawn the first wall, then stops the
-    ''' timer and returns the wall.
-    ''' </summary>
-    Protected Function ShowWall() As Bitmap
-        Dim Saver = ShowSaver()
         Dim Deadline = Date.Now.AddSeconds(60)
         Do While WallTimer.Interval = 100 AndAlso Date.Now < Deadline
             Application.DoEvents()
