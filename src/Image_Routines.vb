@@ -418,6 +418,7 @@ Public Class Image_Routines
         Dim DoThisOne As Boolean
         Dim FinishAll As Boolean
         Dim FmtStr As String = Nothing
+        Dim Rejected As New List(Of Integer)
 
         SpanImage = False
 
@@ -464,6 +465,7 @@ Public Class Image_Routines
             For minidx = 0 To DisplaysByAspect.Count - 1
                 '// Create an index selector for monitors
                 '// so every monitor carries a different 
+                Rejected.Clear()
 PickImage:
                 Do
                     If DoThisOne AndAlso minidx = ForceIndex Then
@@ -477,14 +479,13 @@ PickImage:
 
                     ' Indexes are 1-based: with 10 images this yields 1..10, so the 0 that ReDim
                     ' leaves in unfilled slots never matches. The check covers minidx + 1 entries,
-                    ' which includes the current slot. After a GoTo PickImage that slot still
-                    ' holds the rejected index, so the same picture is not picked again for this
-                    ' monitor.
+                    ' which includes the current slot. Pictures refused for this monitor are kept
+                    ' in Rejected, so none of them is picked again for it.
                     ImgIndex = Selector.Next(0, FolderSet.TotalImageCount) + 1
 
                     '// Pick a random index, but only if we don't have it yet
                     If Not ExistsInArray( _
-                        NextIndexes, minidx + 1, ImgIndex) Then '// appending
+                        NextIndexes, minidx + 1, ImgIndex) AndAlso Not Rejected.Contains(ImgIndex) Then '// appending
 
                         '// Store this index in an array 
                         '// (NextIndexes) parallel to the monitor
@@ -526,6 +527,8 @@ GotOne:
                 Else
                     '// If not, load the image
                     NextImage = New ImageLoader(ImageFiles(minidx))
+                    '// A file that GDI+ cannot open is refused like a wide picture below
+                    If NextImage.Type = ImageLoader.ImageType.xNone Then GoTo Refused
 
                     '// let's check if the image can be spanned
                     If CanSpan AndAlso _
@@ -535,6 +538,8 @@ GotOne:
                         ' arrays shrink to one entry, so GetOneRandomImage appends after it, and
                         ' drawing jumps to the spanned layout. On a later monitor SpanMode 0 sends
                         ' it back for another pick; SpanMode 1 shows it on that monitor alone.
+                        ' Once every picture not on an earlier monitor is refused, no wall is drawn
+                        ' this time, as when the library runs out above.
                         If minidx = 0 Then
                             SpanImage = True
                             ReDim Preserve NextIndexes(0) 'chop off all but first index
@@ -542,7 +547,10 @@ GotOne:
                             Displays.Add(NextImage)  'tell next module to span (make collage)
                             GoTo NoMoreImgs
                         ElseIf SpanMode = 0 Then
-                            GoTo PickImage
+Refused:
+                            Rejected.Add(ImgIndex)
+                            If Rejected.Count < FolderSet.TotalImageCount - minidx Then GoTo PickImage
+                            Exit Sub
                         End If
                     End If
 

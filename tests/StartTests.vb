@@ -24,17 +24,48 @@ Public Class StartTests
         Return True
     End Function
 
-    <Fact>
-    Public Sub SaverOpensItsWindowAndEndsOnAKey()
-        WritePicture("start.png", Color.Red, 64, 48)
+    Private Sub SaverEndsOnAKeyAfter(ByVal Milliseconds As Integer)
         Using Saver = Start("/S")
             Try
                 Assert.True(WindowShown("^Form1$"))
-                Threading.Thread.Sleep(500)
+                Threading.Thread.Sleep(Milliseconds)
                 Xdotool("key a")
                 Assert.True(Saver.WaitForExit(10000))
             Finally
                 If Not Saver.HasExited Then Saver.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaverOpensItsWindowAndEndsOnAKey()
+        WritePicture("start.png", Color.Red, 64, 48)
+        SaverEndsOnAKeyAfter(500)
+    End Sub
+
+    <Fact>
+    Public Sub SpanModeZeroOnTwoMonitorsGoesOnWhenOnlyAWidePictureIsLeft()
+        WriteIni("SpanBigImgs = yes", "SpanMode = 0", "Interval = 1")
+        WritePicture("narrow.png", Color.Red, 300, 300)
+        WritePicture("wide.png", Color.Lime, 3000, 300)
+        ' An X server of its own with two monitors. About every second wall gives the first monitor
+        ' the narrow picture and leaves only the wide one, which SpanMode 0 refuses, for the second.
+        Dim Number = 90
+        Do While File.Exists("/tmp/.X" & Number & "-lock")
+            Number += 1
+        Loop
+        Dim OwnDisplay = Environment.GetEnvironmentVariable("DISPLAY")
+        Using Server = Process.Start("Xvfb", ":" & Number & " -screen 0 1024x768x24 -screen 1 1024x768x24 +xinerama")
+            Try
+                Do Until File.Exists("/tmp/.X11-unix/X" & Number) OrElse Server.HasExited
+                    Threading.Thread.Sleep(100)
+                Loop
+                Environment.SetEnvironmentVariable("DISPLAY", ":" & Number)
+                SaverEndsOnAKeyAfter(8000)
+            Finally
+                Environment.SetEnvironmentVariable("DISPLAY", OwnDisplay)
+                Server.Kill()
+                Server.WaitForExit()
             End Try
         End Using
     End Sub

@@ -27,6 +27,15 @@ Public Class WallTests
     End Sub
 
     <Fact>
+    Public Sub FileThatIsNoPictureIsRefusedWithoutAnErrorBox()
+        File.WriteAllText(WritePicture("broken.png", Color.Red, 20, 20), "no picture in here")
+
+        ShowWall()
+
+        Assert.Empty(Dialogs)
+    End Sub
+
+    <Fact>
     Public Sub LibraryCountsEachFolderAndLeavesOutIgnoredOnes()
         WriteIni("IgnoreName = skipme")
         WritePicture("top.png", Color.Red, 20, 20)
