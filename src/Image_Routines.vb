@@ -662,8 +662,8 @@ NoMoreImgs:
                         '// For a valid collage, we will need at least twice the image across the range
                         If Collage Then
                             ' Each monitor gets its own collage only when there are more images
-                            ' than monitors in use. Collages(minidx - 1) is this monitor's 0-based
-                            ' slot.
+                            ' than monitors in use; otherwise its picture is shown alone below.
+                            ' Collages(minidx - 1) is this monitor's 0-based slot.
                             If FolderSet.TotalImageCount > DisplaysByAspect.Count Then
                                 If CollageMode = 0 Then '0 = Rectangular
                                     Collages(minidx - 1) = New Collage1D
@@ -682,7 +682,7 @@ NoMoreImgs:
                                         New SolidBrush(BGColor), SizeDestination)
                             End If
                         End If
-                        If Collage = False Then
+                        If Collage = False OrElse IsNothing(Collages(minidx - 1)) Then
                             'Get the destination rectangle
                             With TestArea
                                 'Set the default destination location

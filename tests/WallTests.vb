@@ -179,6 +179,17 @@ Public Class WallTests
         Assert.InRange(Box.Y, (Monitor.Height - Fitted.Height) \ 2, (Monitor.Height - Fitted.Height) \ 2 + 1)
     End Sub
 
+    <Fact>
+    Public Sub CollageWithNoPictureToSpareShowsThePictureAlone()
+        WriteIni("Collage = yes")
+        WritePicture("alone.png", Color.Red, 100, 80)
+
+        Dim Boxes = ColourBoxes(ShowWall())
+
+        Assert.True(Boxes.ContainsKey(Color.Red.ToArgb))
+        Assert.Empty(Dialogs)
+    End Sub
+
     <Theory>
     <InlineData(0)>
     <InlineData(1)>
