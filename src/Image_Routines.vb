@@ -646,8 +646,9 @@ NoMoreImgs:
                     End With
 
                     '// Clear the monitor area before we start
-                    WallPaper.FillRectangle( _
-                        New SolidBrush(BGColor), SizeDestination)
+                    Using BGBrush As New SolidBrush(BGColor)
+                        WallPaper.FillRectangle(BGBrush, SizeDestination)
+                    End Using
 
                     'Actually draw the next image with scaling, if needed
                     If Displays(minidx).GetType.Equals(GetType(String)) Then
@@ -678,8 +679,9 @@ NoMoreImgs:
                                 End If
                             End If
                             If Collage = False Then
-                                WallPaper.FillRectangle( _
-                                        New SolidBrush(BGColor), SizeDestination)
+                                Using BGBrush As New SolidBrush(BGColor)
+                                    WallPaper.FillRectangle(BGBrush, SizeDestination)
+                                End Using
                             End If
                         End If
                         If Collage = False OrElse IsNothing(Collages(minidx - 1)) Then
@@ -727,8 +729,10 @@ NoMoreImgs:
 
         '// Can get here from either break to exit (below) or from
         '// if conditional for test that there are images to view
+        If Not IsNothing(WallPaper) Then WallPaper.Dispose()
 Exit Sub
 UnexpectedError:
+        If Not IsNothing(WallPaper) Then WallPaper.Dispose()
         FmtStr = Err.Source & " Error #" & CStr(Err.Number) & vbNewLine & vbNewLine & Err.Description
         MsgBox(FmtStr, , "ThetaWall")
 
