@@ -64,7 +64,8 @@ Public Class StartTests
                 SaverEndsOnAKeyAfter(8000)
             Finally
                 Environment.SetEnvironmentVariable("DISPLAY", OwnDisplay)
-                Server.Kill()
+                ' Ended by SIGTERM, so the server removes its lock file.
+                Process.Start("kill", CStr(Server.Id)).WaitForExit()
                 Server.WaitForExit()
             End Try
         End Using
