@@ -4,7 +4,6 @@ Partial Public Class Collage2D
 
     Private Max2DPercent As Integer
     Private Min2DPercent As Integer
-    Private RandomArray() As Integer
     Private SmallGapSize As Integer
     Private Tile2DDirection As Integer
     Private CanGrow As Boolean
@@ -12,9 +11,9 @@ Partial Public Class Collage2D
     Private CurrImage As ImageLoader
     Private XCornerLeft As Boolean
     Private YCornerTop As Boolean
-    Private MaxFirstImageSize As Size
-    Private TempSize As Size
-    Private TempPoint As Point
+    Private MaxTileSize As Size
+    Private TileSize As Size
+    Private TileLocation As Point
     Private RectangleToFill As Rectangle
     Private RemainingArea As Rectangle
     Private TileDirection As Integer
@@ -33,7 +32,6 @@ Partial Public Class Collage2D
         Me.DisplayArea = DisplayArea
         Max2DPercent = Form1.Theta.Max2DSize
         Min2DPercent = Form1.Theta.Min2DSize
-        RandomArray = RandomArray
         SmallGapSize = Form1.Theta.SmallGapLimit
         Tile2DDirection = Form1.Theta.TileDirectionEnum
         CanGrow = Form1.Theta.UseBigImgs
@@ -76,15 +74,15 @@ Partial Public Class Collage2D
 
         ' The tile's box takes the same random share, Min2DPercent to Max2DPercent, of both sides.
         MaximumAxisCoef = (Min2DPercent + Selector.Next(Max2DPercent - Min2DPercent + 1)) / 100.0F
-        MaxFirstImageSize.Width = CInt(RemainingArea.Width * MaximumAxisCoef)
-        MaxFirstImageSize.Height = CInt(RemainingArea.Height * MaximumAxisCoef)
-        TempSize = SizeImage(MaxFirstImageSize, CurrImage.Size, CanGrow)
+        MaxTileSize.Width = CInt(RemainingArea.Width * MaximumAxisCoef)
+        MaxTileSize.Height = CInt(RemainingArea.Height * MaximumAxisCoef)
+        TileSize = SizeImage(MaxTileSize, CurrImage.Size, CanGrow)
         XCornerLeft = (Selector.Next(2) = 0)
         YCornerTop = (Selector.Next(2) = 0)
-        TempPoint = RemainingArea.Location
-        If Not XCornerLeft Then TempPoint.X = RemainingArea.Right - TempSize.Width
-        If Not YCornerTop Then TempPoint.Y = RemainingArea.Bottom - TempSize.Height
-        DrawImage(EmptyWall, CurrImage, New Rectangle(TempPoint, TempSize))
+        TileLocation = RemainingArea.Location
+        If Not XCornerLeft Then TileLocation.X = RemainingArea.Right - TileSize.Width
+        If Not YCornerTop Then TileLocation.Y = RemainingArea.Bottom - TileSize.Height
+        DrawImage(EmptyWall, CurrImage, New Rectangle(TileLocation, TileSize))
 
         ' The rest of RemainingArea is cut into the strip beside the tile, as long as the tile's
         ' side, and a new RemainingArea. Long lays the strip along the longer side of the area,
@@ -92,16 +90,16 @@ Partial Public Class Collage2D
         If Tile2DDirection = TileDirectionEnums.Random Then TileDirection = Selector.Next(2)
         If (RemainingArea.Width >= RemainingArea.Height) = (TileDirection = TileDirectionEnums.Long) Then
             ' The strip runs across the width in the tile's rows; the rest keeps the whole width.
-            RectangleToFill = New Rectangle(RemainingArea.X, TempPoint.Y, RemainingArea.Width - TempSize.Width, TempSize.Height)
-            If XCornerLeft Then RectangleToFill.X += TempSize.Width
-            RemainingArea.Height -= TempSize.Height
-            If YCornerTop Then RemainingArea.Y += TempSize.Height
+            RectangleToFill = New Rectangle(RemainingArea.X, TileLocation.Y, RemainingArea.Width - TileSize.Width, TileSize.Height)
+            If XCornerLeft Then RectangleToFill.X += TileSize.Width
+            RemainingArea.Height -= TileSize.Height
+            If YCornerTop Then RemainingArea.Y += TileSize.Height
         Else
             ' The strip runs down the height in the tile's columns; the rest keeps the whole height.
-            RectangleToFill = New Rectangle(TempPoint.X, RemainingArea.Y, TempSize.Width, RemainingArea.Height - TempSize.Height)
-            If YCornerTop Then RectangleToFill.Y += TempSize.Height
-            RemainingArea.Width -= TempSize.Width
-            If XCornerLeft Then RemainingArea.X += TempSize.Width
+            RectangleToFill = New Rectangle(TileLocation.X, RemainingArea.Y, TileSize.Width, RemainingArea.Height - TileSize.Height)
+            If YCornerTop Then RectangleToFill.Y += TileSize.Height
+            RemainingArea.Width -= TileSize.Width
+            If XCornerLeft Then RemainingArea.X += TileSize.Width
         End If
 
         ' A strip at least SmallGapSize across both ways becomes a 1D collage, advanced from the
