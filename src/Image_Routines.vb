@@ -12,10 +12,7 @@ Public Class Image_Routines
     Public RunTimeMin As Integer = 1
     Public ImgDelayMax As Integer = 1000
     Public ImgDelayMin As Integer = 50
-    ''' <summary>
-    ''' The small-gap limit tops out at the image delay default, 500.
-    ''' </summary>
-    Public GapMax As Integer = ImgDelayDefault
+    Public GapMax As Integer = 500
     Public GapMin As Integer = 100
     Public IgnoreMax As Integer = 8
     Public Collage2DSizeMax As Integer = 100
@@ -46,10 +43,10 @@ Public Class Image_Routines
     Private Const RunTimeDefault As Integer = 15
     Private Const ImgDelayDefault As Integer = 500 'milliseconds
     Private Const GapDefault As Integer = 150
-    Private Const SpanModeDefault As Integer = 1 'use the large of the two screens
+    Private Const SpanModeDefault As Integer = SpanModeEnums.Shrink 'use the large of the two screens
     Private Const ColorDefault As Integer = &HFF000000   'default: black
-    Private Const CollageModeDefault As Integer = 0 '0=Rectangular,1=y*,2=2D
-    Private Const Tile2DDirectionDefault As Integer = 2 '0=xXx,1=yYy,2=2D
+    Private Const CollageModeDefault As Integer = CollageModeEnums.Mode1D
+    Private Const Tile2DDirectionDefault As Integer = TileDirectionEnums.Random
     Private Const Max2DSizeDefault As Integer = 85 '%
     Private Const Min2DSizeDefault As Integer = 25 '%
     Private Const IgnoreDefault As String = Nothing
@@ -472,7 +469,7 @@ PickImage:
                         ' GetImageIndex gives 0 for a path outside the library; the file is still
                         ' shown.
                         NextIndexes(minidx) = GetImageIndex(FirstImage)
-                        ImageFiles(minidx) = CStr(FirstImage)
+                        ImageFiles(minidx) = FirstImage
                         DoThisOne = False
                         GoTo GotOne
                     End If
@@ -546,7 +543,7 @@ GotOne:
                             ReDim Preserve ImageFiles(0)
                             Displays.Add(NextImage)  'tell next module to span (make collage)
                             GoTo NoMoreImgs
-                        ElseIf SpanMode = 0 Then
+                        ElseIf SpanMode = SpanModeEnums.Discard Then
 Refused:
                             Rejected.Add(ImgIndex)
                             If Rejected.Count < FolderSet.TotalImageCount - minidx Then GoTo PickImage
@@ -666,7 +663,7 @@ NoMoreImgs:
                             ' than monitors in use; otherwise its picture is shown alone below.
                             ' Collages(minidx - 1) is this monitor's 0-based slot.
                             If FolderSet.TotalImageCount > DisplaysByAspect.Count Then
-                                If CollageMode = 0 Then '0 = Rectangular
+                                If CollageMode = CollageModeEnums.Mode1D Then
                                     Collages(minidx - 1) = New Collage1D
                                     CType(Collages(minidx - 1), Collage1D) _
                                         .StartNewCollage(WallPaper, SizeDestination, NextImage)
@@ -788,7 +785,7 @@ UnexpectedError:
                         GetOneImage = True
                         ' With SpanMode 0, a picture that would qualify for spanning is refused,
                         ' matching the test in UpdateWallpapers.
-                        If (CanSpan And SpanMode = 0) _
+                        If (CanSpan And SpanMode = SpanModeEnums.Discard) _
                             AndAlso _
                             (((img.Width / img.Height) > MinimumDualMonitorAspect) _
                             And img.Width > DisplaysByAspect(DisplaysByAspect.Count).Bounds.Width) Then
@@ -1515,7 +1512,7 @@ Done:
         Max2DPercent = ReadIniValue(IniFile, Max2DSizeVar, Collage2DSizeMin, Collage2DSizeMax, Max2DSizeDefault)
         Min2DPercent = ReadIniValue(IniFile, Min2DSizeVar, Collage2DSizeMin, Collage2DSizeMax, Min2DSizeDefault)
         SpanMode = ReadIniValue(IniFile, SpanModeVar, SpanModeMin, SpanModeMax, SpanModeDefault)
-        CollageMode = ReadIniValue(IniFile, CollageModeVar, CollageModeMin, CollageModeMax, 0)
+        CollageMode = ReadIniValue(IniFile, CollageModeVar, CollageModeMin, CollageModeMax, CollageModeDefault)
         Tile2DDirection = ReadIniValue(IniFile, Tile2DDirectionVar, Tile2DDirectionMin, Tile2DDirectionMax, Tile2DDirectionDefault)
         BGColor = Color.FromArgb(ReadIniValue(IniFile, BGColorVar, ColorMin, ColorMax, ColorDefault))
         SmartAspect = ReadIniValue(IniFile, AspectVar, UseAspectDefault)
