@@ -399,10 +399,10 @@ Public Class Image_Routines
 
         Dim NextImage As ImageLoader = Nothing
         Dim SpanImage As Boolean
-        Dim Displays As New Collection
+        Dim MonitorImages As New Collection
         Dim NextDisplay As Screen
         Dim ImgIndex As Integer = 0
-        Dim minidx As Integer
+        Dim MonitorIdx As Integer
         Dim idx As Integer
         Dim SizeDestination As Rectangle
         Dim ScreenRect As Rectangle
@@ -410,7 +410,7 @@ Public Class Image_Routines
         Dim NextCollage As Collage
         Dim WallPaper As Graphics
         Dim SpanArea As Rectangle
-        Dim TestArea As Rectangle
+        Dim ImageArea As Rectangle
         Dim ForceIndex As Integer
         Dim DoThisOne As Boolean
         Dim FinishAll As Boolean
@@ -449,7 +449,7 @@ Public Class Image_Routines
             '// picture, let's pick an image for each monitor
             ReDim NextIndexes(DisplaysByAspect.Count - 1)
             ' Both arrays are zero-based while DisplaysByAspect is a 1-based Collection: slot
-            ' minidx belongs to monitor minidx + 1.
+            ' MonitorIdx belongs to monitor MonitorIdx + 1.
             ReDim ImageFiles(DisplaysByAspect.Count - 1)
 
             '// Refresh image index array
@@ -459,45 +459,45 @@ Public Class Image_Routines
                 DoThisOne = True
             End If
 
-            For minidx = 0 To DisplaysByAspect.Count - 1
+            For MonitorIdx = 0 To DisplaysByAspect.Count - 1
                 '// Create an index selector for monitors
                 '// so every monitor carries a different 
                 Rejected.Clear()
 PickImage:
                 Do
-                    If DoThisOne AndAlso minidx = ForceIndex Then
+                    If DoThisOne AndAlso MonitorIdx = ForceIndex Then
                         ' GetImageIndex gives 0 for a path outside the library; the file is still
                         ' shown.
-                        NextIndexes(minidx) = GetImageIndex(FirstImage)
-                        ImageFiles(minidx) = FirstImage
+                        NextIndexes(MonitorIdx) = GetImageIndex(FirstImage)
+                        ImageFiles(MonitorIdx) = FirstImage
                         DoThisOne = False
                         GoTo GotOne
                     End If
 
                     ' Indexes are 1-based: with 10 images this yields 1..10, so the 0 that ReDim
-                    ' leaves in unfilled slots never matches. The check covers minidx + 1 entries,
-                    ' which includes the current slot. Pictures refused for this monitor are kept
-                    ' in Rejected, so none of them is picked again for it.
+                    ' leaves in unfilled slots never matches. The check covers MonitorIdx + 1
+                    ' entries, which includes the current slot. Pictures refused for this monitor
+                    ' are kept in Rejected, so none of them is picked again for it.
                     ImgIndex = Selector.Next(0, FolderSet.TotalImageCount) + 1
 
                     '// Pick a random index, but only if we don't have it yet
                     If Not ExistsInArray( _
-                        NextIndexes, minidx + 1, ImgIndex) AndAlso Not Rejected.Contains(ImgIndex) Then '// appending
+                        NextIndexes, MonitorIdx + 1, ImgIndex) AndAlso Not Rejected.Contains(ImgIndex) Then '// appending
 
                         '// Store this index in an array 
                         '// (NextIndexes) parallel to the monitor
                         '// array (DisplaysByAspect). The index 
                         '// stored is the image file index based
                         '// on the image count folder structure
-                        NextIndexes(minidx) = ImgIndex
+                        NextIndexes(MonitorIdx) = ImgIndex
 
                         '// Look for image file name, which may
                         '// point to a folder for a forced collage
-                        ImageFiles(minidx) = GetImagePath(ImgIndex)
+                        ImageFiles(MonitorIdx) = GetImagePath(ImgIndex)
 
                         '// Make sure we have a valid file pointer
                         '// because may have moved or have never existed
-                        If ImageFiles(minidx) <> Nothing Then
+                        If ImageFiles(MonitorIdx) <> Nothing Then
                             '// if it is an image, we are good to go
                             GoTo GotOne
                         ElseIf FolderSet.TotalImageCount < DisplaysByAspect.Count Then
@@ -515,15 +515,15 @@ GotOne:
                 '// if our ImageFiles array points to a folder,
                 '// it is containing image files that are X:Y ratio 
                 '// files, so let's generate a full collage
-                If (My.Computer.FileSystem.GetFileInfo(ImageFiles(minidx)).Attributes _
+                If (My.Computer.FileSystem.GetFileInfo(ImageFiles(MonitorIdx)).Attributes _
                     And IO.FileAttributes.Directory) = IO.FileAttributes.Directory Then
                     ' A forced-collage folder is queued as its path string. The drawing loop tells
                     ' strings from images by their type.
-                    Displays.Add(ImageFiles(minidx))
+                    MonitorImages.Add(ImageFiles(MonitorIdx))
 
                 Else
                     '// If not, load the image
-                    NextImage = New ImageLoader(ImageFiles(minidx))
+                    NextImage = New ImageLoader(ImageFiles(MonitorIdx))
                     '// A file that GDI+ cannot open is refused like a wide picture below
                     If NextImage.Type = ImageLoader.ImageType.xNone Then GoTo Refused
 
@@ -537,49 +537,49 @@ GotOne:
                         ' it back for another pick; SpanMode 1 shows it on that monitor alone.
                         ' Once every picture not on an earlier monitor is refused, no wall is drawn
                         ' this time, as when the library runs out above.
-                        If minidx = 0 Then
+                        If MonitorIdx = 0 Then
                             SpanImage = True
                             ReDim Preserve NextIndexes(0) 'chop off all but first index
                             ReDim Preserve ImageFiles(0)
-                            Displays.Add(NextImage)  'tell next module to span (make collage)
+                            MonitorImages.Add(NextImage)  'tell next module to span (make collage)
                             GoTo NoMoreImgs
                         ElseIf SpanMode = SpanModeEnums.Discard Then
 Refused:
                             Rejected.Add(ImgIndex)
-                            If Rejected.Count < FolderSet.TotalImageCount - minidx Then GoTo PickImage
+                            If Rejected.Count < FolderSet.TotalImageCount - MonitorIdx Then GoTo PickImage
                             Exit Sub
                         End If
                     End If
 
                     'let's double-check if we can reuse an old image
                     'on a window where we may not have image enough yet
-                    If SmartAspect And minidx > 0 Then
+                    If SmartAspect And MonitorIdx > 0 Then
                         ' Keeps the queued images ordered from narrowest to widest aspect,
                         ' matching DisplaysByAspect, so narrow pictures go to narrow monitors. The
                         ' new image goes before the first earlier image that is wider, otherwise
                         ' after the last entry. Folder strings are never used as a comparison
-                        ' point. Displays holds minidx entries at this point, so idx stays in
-                        ' range.
-                        For idx = 1 To minidx
-                            If Not Displays(idx).GetType.Equals(GetType(String)) Then
+                        ' point. MonitorImages holds MonitorIdx entries at this point, so idx stays
+                        ' in range.
+                        For idx = 1 To MonitorIdx
+                            If Not MonitorImages(idx).GetType.Equals(GetType(String)) Then
                                 If _
                                     NextImage.Width / NextImage.Height < _
-                                    (Displays(idx).Width / Displays(idx).Height) Then
-                                    Displays.Add(NextImage, , idx)
+                                    (MonitorImages(idx).Width / MonitorImages(idx).Height) Then
+                                    MonitorImages.Add(NextImage, , idx)
                                     Exit For
-                                ElseIf idx = minidx Then
-                                    Displays.Add(NextImage, , , idx)
+                                ElseIf idx = MonitorIdx Then
+                                    MonitorImages.Add(NextImage, , , idx)
                                 End If
-                            ElseIf idx = minidx Then
-                                Displays.Add(NextImage, , , idx)
+                            ElseIf idx = MonitorIdx Then
+                                MonitorImages.Add(NextImage, , , idx)
                             End If
                         Next idx
                     Else
                         'If we get here, there there was no image match
-                        Displays.Add(NextImage)
+                        MonitorImages.Add(NextImage)
                     End If
                 End If
-            Next minidx
+            Next MonitorIdx
 
 NoMoreImgs:
             ' ScreenRect is the union of the monitors in use, and its top-left is the background
@@ -604,7 +604,7 @@ NoMoreImgs:
                 End With
 
                 'Get the destination rectangle
-                With TestArea
+                With ImageArea
                     'Set the default destination location
                     .Location = SpanArea.Location
                     '// Set the default destination aspect ratio
@@ -614,7 +614,7 @@ NoMoreImgs:
                     .X += (SpanArea.Width - .Width) \ 2
                     .Y += (SpanArea.Height - .Height) \ 2
                     'Paint the picture on the background image
-                    DrawImage(WallPaper, NextImage, TestArea)
+                    DrawImage(WallPaper, NextImage, ImageArea)
                 End With
 
 
@@ -625,8 +625,8 @@ NoMoreImgs:
 
                 '// Otherwise, loop through each monitor and
                 '// put an image on each
-                For minidx = 1 To DisplaysByAspect.Count    '1 index array !!!
-                    NextDisplay = DisplaysByAspect(minidx)
+                For MonitorIdx = 1 To DisplaysByAspect.Count    '1 index array !!!
+                    NextDisplay = DisplaysByAspect(MonitorIdx)
 
                     '//
                     '// Determine the parameters for the sizing & placement area
@@ -648,31 +648,31 @@ NoMoreImgs:
                     End Using
 
                     'Actually draw the next image with scaling, if needed
-                    If Displays(minidx).GetType.Equals(GetType(String)) Then
+                    If MonitorImages(MonitorIdx).GetType.Equals(GetType(String)) Then
 
                         '// Used to force a collage for a single image folder
-                        ForceCollage(WallPaper, SizeDestination, CStr(Displays(minidx)))
+                        ForceCollage(WallPaper, SizeDestination, CStr(MonitorImages(MonitorIdx)))
 
                     Else
                         '// Full cycle image shuffle or forced collage (dual monitor image, for example)
-                        NextImage = Displays(minidx)
+                        NextImage = MonitorImages(MonitorIdx)
 
                         '// For a valid collage, we will need at least twice the image across the range
                         If Collage Then
                             ' Each monitor gets its own collage only when there are more images
                             ' than monitors in use; otherwise its picture is shown alone below.
-                            ' Collages(minidx - 1) is this monitor's 0-based slot.
+                            ' Collages(MonitorIdx - 1) is this monitor's 0-based slot.
                             If FolderSet.TotalImageCount > DisplaysByAspect.Count Then
                                 If CollageMode = CollageModeEnums.Mode1D Then
-                                    Collages(minidx - 1) = New Collage1D
-                                    CType(Collages(minidx - 1), Collage1D) _
+                                    Collages(MonitorIdx - 1) = New Collage1D
+                                    CType(Collages(MonitorIdx - 1), Collage1D) _
                                         .StartNewCollage(WallPaper, SizeDestination, NextImage)
-                                    Collages(minidx - 1).AddToCollage()
+                                    Collages(MonitorIdx - 1).AddToCollage()
                                 Else
-                                    Collages(minidx - 1) = New Collage2D
-                                    CType(Collages(minidx - 1), Collage2D) _
+                                    Collages(MonitorIdx - 1) = New Collage2D
+                                    CType(Collages(MonitorIdx - 1), Collage2D) _
                                         .StartNewCollage(WallPaper, SizeDestination, NextImage)
-                                    Collages(minidx - 1).AddToCollage()
+                                    Collages(MonitorIdx - 1).AddToCollage()
                                 End If
                             End If
                             If Collage = False Then
@@ -681,9 +681,9 @@ NoMoreImgs:
                                 End Using
                             End If
                         End If
-                        If Collage = False OrElse IsNothing(Collages(minidx - 1)) Then
+                        If Collage = False OrElse IsNothing(Collages(MonitorIdx - 1)) Then
                             'Get the destination rectangle
-                            With TestArea
+                            With ImageArea
                                 'Set the default destination location
                                 .Location = SizeDestination.Location
                                 '// Set the default destination aspect ratio
@@ -695,17 +695,17 @@ NoMoreImgs:
                                 ' works the same way.
                                 .Y += Selector.Next((SizeDestination.Height - .Height) + 1)
                                 'Paint the picture on the background image
-                                DrawImage(WallPaper, NextImage, TestArea)
+                                DrawImage(WallPaper, NextImage, ImageArea)
                                 ' No pause after the last monitor. The pause is TimerInterval
                                 ' times 1000, which is 4000 for the default 4.
-                                If minidx <> DisplaysByAspect.Count Then
+                                If MonitorIdx <> DisplaysByAspect.Count Then
                                     'Wait the required speed
                                     Sleep(TimerInterval * 1000)
                                 End If
                             End With
                         End If  'Collage vs Standard image
                     End If  'image vs string      
-                Next minidx
+                Next MonitorIdx
 
                 If Collage Then   'add to already started collage
 
