@@ -1643,8 +1643,8 @@ Done:
         Dim ImgCntr As Integer = 0
         Dim ForceImg As ImageLoader
         '//
-        Dim CountNeeded As Integer
-        Dim BoxCells As Integer
+        Dim ColCount As Integer
+        Dim RowCount As Integer
         Dim TileSize As Size
         Dim TileRect As Rectangle
         Dim SpaceLeft As Integer
@@ -1652,7 +1652,7 @@ Done:
         Dim ColIdx As Integer = 0
         Dim RowIdx As Integer = 0
         '//
-        Dim PictureFile As ObjectModel.ReadOnlyCollection(Of String)
+        Dim PictureFiles As ObjectModel.ReadOnlyCollection(Of String)
 
         Dim idx As Integer = 0
 
@@ -1660,7 +1660,7 @@ Done:
         For Each fileType As String In SupportedFileTypes
 
             '// Fetch the picture files for this filter
-            PictureFile = My.Computer.FileSystem _
+            PictureFiles = My.Computer.FileSystem _
                 .GetFiles( _
                     Dir, _
                     Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, _
@@ -1669,7 +1669,7 @@ Done:
                     } _
                 )
 
-            If ImgCntr + PictureFile.Count > ForceCollageMaxCount Then
+            If ImgCntr + PictureFiles.Count > ForceCollageMaxCount Then
                 Err.Raise(Number:=525,
                        Source:="ForceCollage",
                        Description:="There are too many images to force a collage for" _
@@ -1677,7 +1677,7 @@ Done:
             End If 'exceeded max picture capacity
 
             '// Then add each file name to the array
-            For Each AbsFile As String In PictureFile
+            For Each AbsFile As String In PictureFiles
 
                 ForceImgs(ImgCntr) = AbsFile
                 ImgCntr += 1
@@ -1720,32 +1720,31 @@ Done:
             RandomizeStringArray(ForceImgs, ImgCntr - 1)
 
             '// Calculate the size in tiles of the collage
-            CountNeeded = CInt(Math.Ceiling(ImgCntr ^ 0.5))
-            ' CountNeeded is the column count, BoxCells the row count. 7 images give ceil(sqrt 7)
-            ' = 3 and a 3x3 grid. 5 images fit in 3x2, so a landscape area drops a row and a
-            ' portrait area drops a column.
-            BoxCells = CountNeeded
+            ColCount = CInt(Math.Ceiling(ImgCntr ^ 0.5))
+            ' 7 images give ceil(sqrt 7) = 3 columns and rows, a 3x3 grid. 5 images fit in 3x2, so
+            ' a landscape area drops a row and a portrait area drops a column.
+            RowCount = ColCount
 
             '// May be able to remove a row from the bottom ...
-            If ImgCntr <= CountNeeded * (CountNeeded - 1) Then
+            If ImgCntr <= ColCount * (ColCount - 1) Then
                 'only here of square and 2:3 rectangular nX(n+1) grid configurations
                 If DisplayArea.Width / DisplayArea.Height > 1 Then
-                    BoxCells -= 1
+                    RowCount -= 1
                 Else
-                    CountNeeded -= 1
+                    ColCount -= 1
                 End If
             End If
 
             '// Get each tiles size
             TileSize = New Size( _
-                DisplayArea.Width \ CountNeeded, _
-                DisplayArea.Height \ BoxCells)
+                DisplayArea.Width \ ColCount, _
+                DisplayArea.Height \ RowCount)
 
             '// Calculate the left and bottom offsets to center
-            SpaceLeft = (DisplayArea.Width - (TileSize.Width * CountNeeded)) \ 2
+            SpaceLeft = (DisplayArea.Width - (TileSize.Width * ColCount)) \ 2
             ' Integer division leaves spare pixels, split evenly on both sides. Example: 1000 px
             ' wide with 3 columns gives 333 px tiles, 1 spare px and a left offset of 0.
-            SpaceTop = (DisplayArea.Height - (TileSize.Height * BoxCells)) \ 2
+            SpaceTop = (DisplayArea.Height - (TileSize.Height * RowCount)) \ 2
 
             '// Draw the tiles, one row after the other
             For idx = ImgCntr To 1 Step -1
@@ -1756,8 +1755,8 @@ Done:
                 TileRect.Size = SizeImage(TileSize, ForceImg.Size, CanGrow)
 
                 '// move to next row when we fill the current row
-                If ColIdx = CountNeeded Then
-                    ' Tiles fill each row left to right, CountNeeded per row.
+                If ColIdx = ColCount Then
+                    ' Tiles fill each row left to right, ColCount per row.
                     ColIdx = 0
                     RowIdx += 1
                 End If
