@@ -1033,8 +1033,8 @@ FoundIt:
         ' folder vanished or the index passes the total.
         Dim Counted As Integer = 0
         Dim ExtraCnt As Integer = 0
-        Dim SettledFiles As ObjectModel.ReadOnlyCollection(Of String)
-        Dim PictureFname As String = Nothing
+        Dim PictureFiles As ObjectModel.ReadOnlyCollection(Of String)
+        Dim StopFolder As String = Nothing
         Dim FoundPath As String = Nothing
         Dim FileIdx As Integer
 
@@ -1077,16 +1077,16 @@ FoundIt:
                 End If
 
                 '// Save this folder in case of failure
-                If PictureFname = Nothing Then
+                If StopFolder = Nothing Then
                     ' The first folder that covered the index. If no file is found anywhere, the
                     ' folders up to this one are recounted after the loop.
-                    PictureFname = FolderSet.FolderPath
+                    StopFolder = FolderSet.FolderPath
                 End If
 
-                '// Suffix loop goes here
+                '// Suffix loop
                 For Each FileExt As String In SupportedFileTypes
                     Try
-                        SettledFiles = My.Computer.FileSystem _
+                        PictureFiles = My.Computer.FileSystem _
                             .GetFiles( _
                                 FolderSet.FolderPath, _
                                 Microsoft.VisualBasic.FileIO.SearchOption _
@@ -1102,14 +1102,14 @@ FoundIt:
                         ' Counted is 13, so the position inside B is 9 - (13 - 8) = 4. If B holds
                         ' 2 bmp files, 4 > 2, so ExtraCnt becomes 2 and the gif pass looks for 9 -
                         ' (13 + 2 - 8) = 2, the second gif.
-                        If SettledFiles.Count >= FileIdx Then
+                        If PictureFiles.Count >= FileIdx Then
                             '// create the absolute file name
-                            FoundPath = SettledFiles(FileIdx - 1)
+                            FoundPath = PictureFiles(FileIdx - 1)
                             GoTo GotOne
 
                         Else
                             '//  ... GrandTotal + current total found thus far
-                            ExtraCnt += SettledFiles.Count
+                            ExtraCnt += PictureFiles.Count
                         End If
 
                     Catch NfEx As System.IO.DirectoryNotFoundException
@@ -1161,7 +1161,7 @@ FoundIt:
         End While
 
         '// Refresh all paths below the collage folder
-        UpdateSomeFolders(PictureFname)
+        UpdateSomeFolders(StopFolder)
 
 GotOne:
         'return
