@@ -888,12 +888,8 @@ FoundIt:
         Dim firstscreen As Screen = Screen.PrimaryScreen
         Dim NextScreen As Screen
         Dim PrevScreen As Screen
-        Dim NextScreenX As Integer
-        Dim firstscreenY As Double
 
-        NextScreenX = firstscreen.Bounds.Right + 1
-        firstscreenY = firstscreen.Bounds.Y
-        NextScreen = Screen.FromPoint(New Point(NextScreenX, CInt(firstscreenY + firstscreen.Bounds.Height / 2)))
+        NextScreen = Screen.FromPoint(New Point(firstscreen.Bounds.Right + 1, CInt(firstscreen.Bounds.Y + firstscreen.Bounds.Height / 2)))
 
         '// the previous screen might not be the actual screen that is 'previous' to the primary
         '// screen, so let's 'walk' the screen arrangement 
