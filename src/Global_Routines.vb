@@ -5,7 +5,7 @@ Module Global_Routines
     ''' Each draw unloads its bitmap and pumps messages, so input can close the saver in the middle
     ''' of a collage.
     ''' </summary>
-    Public Sub DrawImage(ByRef Resizer As System.Drawing.Graphics, ByRef Image As ImageLoader, ByVal ImageRectangle As Rectangle)
+    Public Sub DrawImage(ByRef Wall As System.Drawing.Graphics, ByRef Image As ImageLoader, ByVal ImageRectangle As Rectangle)
 
         Dim BigRect As Rectangle
         If Image.LoadBitmap Then
@@ -15,11 +15,11 @@ Module Global_Routines
                 BigRect.Location = ImageRectangle.Location
                 BigRect.Width = ImageRectangle.Width + 1
                 BigRect.Height = ImageRectangle.Height + 1
-                Resizer.SetClip(ImageRectangle)
-                Resizer.DrawImage(Image.Bitmap, BigRect)
-                Resizer.ResetClip()
+                Wall.SetClip(ImageRectangle)
+                Wall.DrawImage(Image.Bitmap, BigRect)
+                Wall.ResetClip()
             Else
-                Resizer.DrawImage(Image.Bitmap, ImageRectangle)
+                Wall.DrawImage(Image.Bitmap, ImageRectangle)
             End If
             Image.UnLoadBitmap()
             System.GC.Collect()
@@ -51,13 +51,13 @@ Module Global_Routines
 
         ' Sleeps the remainder first, then 250 ms slices with message pumping. 1100 ms is 100 + 4
         ' x 250.
-        Dim RemainingTime As Integer = msec Mod 250
+        Dim SleptTime As Integer = msec Mod 250
 
-        System.Threading.Thread.Sleep(RemainingTime)
-        Do While RemainingTime < msec
+        System.Threading.Thread.Sleep(SleptTime)
+        Do While SleptTime < msec
             Application.DoEvents()
             System.Threading.Thread.Sleep(250)
-            RemainingTime += 250
+            SleptTime += 250
         Loop
 
     End Sub
