@@ -12,7 +12,7 @@ Public Class OptionsForm
 
     End Sub
     Private Function SaveSettings() As Boolean
-        On Error GoTo L0
+        On Error GoTo SaveFailed
         ' The function's own result doubles as a flag: it stays False through every early Exit
         ' Function, and from here on True means the folder list must be rebuilt.
         SaveSettings = False
@@ -156,7 +156,7 @@ Public Class OptionsForm
         Exit Function
 ' Any runtime error above lands here, including a CInt overflow. It returns False, so the form
 ' stays open.
-L0:
+SaveFailed:
         MsgBox("Error #" & Format(Err.Number, "") & ControlChars.NewLine & ControlChars.NewLine & _
                Err.Description, , Err.Source)
 
